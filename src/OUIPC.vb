@@ -28,6 +28,7 @@ Public Class OUIPC
         If TCPClient.Connected Then
             NetworkStream = TCPClient.GetStream
             ReceiveThread = New Threading.Thread(AddressOf ReceiveThreadFunction)
+            ReceiveThread.IsBackground = True
             ReceiveThread.Start()
             Return True
         End If
@@ -84,6 +85,7 @@ Public Class OUIPC
             If TCPClient.Connected Then
                 ' Each thread does one read, then starts a fresh thread while connected.
                 ReceiveThread = New Threading.Thread(AddressOf ReceiveThreadFunction)
+                ReceiveThread.IsBackground = True
                 ReceiveThread.Start()
             End If
         End If
