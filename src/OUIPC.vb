@@ -40,22 +40,27 @@ Public Class OUIPC
             If TCPClient.Connected = False Then
                 Return "Not Connected"
             End If
+            ' A late reply to an earlier query of this command that timed out is no answer to this
+            ' one.
+            SyncLock PendingResponses
+                PendingResponses.RemoveAll(Function(Response) Response.StartsWith(Command & "="))
+            End SyncLock
             ' ASCII gives one byte per character, so the count is the command length plus two for
             ' CRLF.
             NetworkStream.Write(Encoding.ASCII.GetBytes(Command & vbCrLf), 0, Command.Length + 2)
-            Dim Timer = DateAndTime.Timer
-            ' Timer counts seconds, so replies are polled for at most five seconds, or until
-            ' disconnect.
-            Do While TCPClient.Connected And DateAndTime.Timer < Timer + 5
-                For IPC = 0 To PendingResponses.Count - 1
-                    If PendingResponses(IPC).StartsWith(Command) Then
-                        ' A reply without "=" makes IndexOf return -1, so the whole line is
-                        ' returned.
-                        Dim PendingValue = PendingResponses(IPC).Substring(PendingResponses(IPC).IndexOf("=") + 1)
-                        PendingResponses.RemoveAt(IPC)
-                        Return PendingValue
-                    End If
-                Next
+            Dim Timer = Environment.TickCount64
+            ' TickCount64 counts milliseconds, so replies are polled for at most five seconds, or
+            ' until disconnect.
+            Do While TCPClient.Connected And Environment.TickCount64 < Timer + 5000
+                SyncLock PendingResponses
+                    For IPC = 0 To PendingResponses.Count - 1
+                        If PendingResponses(IPC).StartsWith(Command & "=") Then
+                            Dim PendingValue = PendingResponses(IPC).Substring(PendingResponses(IPC).IndexOf("=") + 1)
+                            PendingResponses.RemoveAt(IPC)
+                            Return PendingValue
+                        End If
+                    Next
+                End SyncLock
                 Threading.Thread.Sleep(1)
             Loop
             Return "General Error"
@@ -70,7 +75,8 @@ Public Class OUIPC
             ' Chr(0) search always succeeds.
             Dim ChunkBuffer(1024) As Byte
             Try
-                NetworkStream.Read(ChunkBuffer, 0, 1024)
+                ' A read of no bytes means that the server closed the connection.
+                If NetworkStream.Read(ChunkBuffer, 0, 1024) = 0 Then TCPClient.Close()
             Catch ex As Exception
 
             End Try
@@ -78,7 +84,9 @@ Public Class OUIPC
             ChunkString = ChunkString.Substring(0, ChunkString.IndexOf(Chr(0)))
             ReceiveBuffer = ReceiveBuffer & ChunkString
             Do While ReceiveBuffer.Contains(vbCrLf)
-                PendingResponses.Add(ReceiveBuffer.Substring(0, ReceiveBuffer.IndexOf(vbCrLf)))
+                SyncLock PendingResponses
+                    PendingResponses.Add(ReceiveBuffer.Substring(0, ReceiveBuffer.IndexOf(vbCrLf)))
+                End SyncLock
                 ' A trailing partial line stays buffered until a later chunk completes it.
                 ReceiveBuffer = ReceiveBuffer.Substring(ReceiveBuffer.IndexOf(vbCrLf) + 2)
             Loop
