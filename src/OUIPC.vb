@@ -42,8 +42,9 @@ Public Class OUIPC
             End If
             ' A late reply to an earlier query of this command that timed out is no answer to this
             ' one.
+            Dim Reply = Command & "="
             SyncLock PendingResponses
-                PendingResponses.RemoveAll(Function(Response) Response.StartsWith(Command & "="))
+                PendingResponses.RemoveAll(Function(Response) Response.StartsWith(Reply))
             End SyncLock
             ' ASCII gives one byte per character, so the count is the command length plus two for
             ' CRLF.
@@ -54,7 +55,7 @@ Public Class OUIPC
             Do While TCPClient.Connected And Environment.TickCount64 < Timer + 5000
                 SyncLock PendingResponses
                     For IPC = 0 To PendingResponses.Count - 1
-                        If PendingResponses(IPC).StartsWith(Command & "=") Then
+                        If PendingResponses(IPC).StartsWith(Reply) Then
                             Dim PendingValue = PendingResponses(IPC).Substring(PendingResponses(IPC).IndexOf("=") + 1)
                             PendingResponses.RemoveAt(IPC)
                             Return PendingValue
