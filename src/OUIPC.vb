@@ -54,10 +54,10 @@ Public Class OUIPC
             ' until disconnect.
             Do While TCPClient.Connected And Environment.TickCount64 < Timer + 5000
                 SyncLock PendingResponses
-                    For IPC = 0 To PendingResponses.Count - 1
-                        If PendingResponses(IPC).StartsWith(Reply) Then
-                            Dim PendingValue = PendingResponses(IPC).Substring(PendingResponses(IPC).IndexOf("=") + 1)
-                            PendingResponses.RemoveAt(IPC)
+                    For Index = 0 To PendingResponses.Count - 1
+                        If PendingResponses(Index).StartsWith(Reply) Then
+                            Dim PendingValue = PendingResponses(Index).Substring(PendingResponses(Index).IndexOf("=") + 1)
+                            PendingResponses.RemoveAt(Index)
                             Return PendingValue
                         End If
                     Next
