@@ -49,10 +49,10 @@ Public Class OUIPC
             ' ASCII gives one byte per character, so the count is the command length plus two for
             ' CRLF.
             NetworkStream.Write(Encoding.ASCII.GetBytes(Command & vbCrLf), 0, Command.Length + 2)
-            Dim Timer = Environment.TickCount64
+            Dim StartTick = Environment.TickCount64
             ' TickCount64 counts milliseconds, so replies are polled for at most five seconds, or
             ' until disconnect.
-            Do While TCPClient.Connected And Environment.TickCount64 < Timer + 5000
+            Do While TCPClient.Connected And Environment.TickCount64 < StartTick + 5000
                 SyncLock PendingResponses
                     For Index = 0 To PendingResponses.Count - 1
                         If PendingResponses(Index).StartsWith(Reply) Then
